@@ -1,0 +1,3 @@
+Public Class DB_Connection
+
+End Class
