@@ -69,8 +69,9 @@ class Handler(socketserver.StreamRequestHandler):
         ack = b'\x01\x74\0\0\x04' + bv('stub') + bytes(4)
         return b'\xe3\x08\0\x07\x05' + COLL + b'\0\xad' + P('<H', len(ack)) + ack + done()
 
-    def results(self, c, sql, out=b''):
+    def results(self, c, sql):
         c.execute(sql)
+        out = b''
         while True:
             if c.description:
                 tis = [typeinfo(f) for f in c._result.fields]

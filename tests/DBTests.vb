@@ -5,9 +5,12 @@ Imports System.Windows.Forms
 Public Class DBTests
     Private shown As String
 
-    Public Sub New()
+    Shared Sub New()
         ' Starts Mono's timer thread early: started by the runner as the process ends, it aborts Mono.
         Threading.Tasks.Task.Delay(1).Wait()
+    End Sub
+
+    Public Sub New()
         Dim connection As New DB_Connection("Dokwert.con", 7)
     End Sub
 
