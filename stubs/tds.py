@@ -1,7 +1,6 @@
 #!/usr/bin/python3
 # Stand-in for SQL Server: speaks the TDS that the plug-in's calls need, hands each statement to MariaDB.
-# Usage: tds.py PORT MARIADB_SOCKET
-import datetime, socketserver, struct, sys, pymysql
+import socketserver, struct, sys, pymysql
 P, U = struct.pack, struct.unpack_from
 COLL = bytes.fromhex('0904d00034')  # cp1252
 
@@ -11,15 +10,10 @@ def done(status=0, n=0): return P('<BHHQ', 0xFD, status, 0, n)
 
 def typeinfo(f):  # MariaDB column -> TDS type info
     if f.type_code in (1, 2, 3, 9, 13): return b'\x26\x04'
-    if f.type_code in (7, 12): return b'\x6f\x08'
-    return b'\xa5\xff\xff' if f.charsetnr == 63 else b'\xe7\xff\xff' + COLL
+    return b'\xa5\xff\xff' if f.type_code > 248 and f.charsetnr == 63 else b'\xe7\xff\xff' + COLL
 
 def value(ti, v):
     if ti[0] == 0x26: return b'\0' if v is None else P('<Bi', 4, v)
-    if ti[0] == 0x6f:
-        if v is None: return b'\0'
-        d = v - datetime.datetime(1900, 1, 1)
-        return P('<BiI', 8, d.days, round((d.seconds + d.microseconds / 1e6) * 300))
     if v is None: return b'\xff' * 8
     if not isinstance(v, bytes): v = str(v).encode('utf-16le')
     return P('<Q', len(v)) + (P('<I', len(v)) + v if v else b'') + bytes(4)  # PLP
