@@ -177,12 +177,13 @@ Public Class DB
             fs = binImg.Length
 
             'write byteArr to a FileStream
-            Dim bets As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
-            bets.Write(binImg, 0, fs)
-            bets.Close()
-            bets = Nothing
+            Using bets As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
+                bets.Write(binImg, 0, fs)
+                bets.Close()
+            End Using
 
         Catch ex As Exception
+            Conn.Close()
             Return False
         End Try
 

@@ -82,11 +82,15 @@ Public Class DBTests
 
     <Fact>
     Public Sub SaveWritesTheStoredBytesAndNoFileForAnUnknownId()
-        Query("INSERT INTO doks VALUES ('S1', 'Inhalt äöü')")
+        Query("INSERT INTO doks VALUES ('S1', 'Inhalt äöü'), ('S2', REPEAT('x', 5000))")
         Dim file = IO.Path.GetTempPath() & "dokwert.bin"
         IO.File.Delete(file)
+        Dim id = Query("SELECT CONNECTION_ID()")
         Assert.False(New DB().Get_From_DB("S9", file))
+        Assert.Equal(id, Query("SELECT CONNECTION_ID()"))
         Assert.False(IO.File.Exists(file))
+        Assert.False(New DB().Get_From_DB("S2", "/dev/full"))
+        IO.File.OpenWrite("/dev/full").Close()
         Assert.True(New DB().Get_From_DB("S1", file))
         Assert.Equal(Text.Encoding.UTF8.GetBytes("Inhalt äöü"), IO.File.ReadAllBytes(file))
     End Sub
