@@ -172,14 +172,10 @@ Public Class DB
 
 
 
-            Dim fs As Long
-
-            fs = binImg.Length
-
             'write byteArr to a FileStream
-            Using bets As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
-                bets.Write(binImg, 0, fs)
-                bets.Close()
+            Using fs As New IO.FileStream(Filename, IO.FileMode.Create, IO.FileAccess.Write)
+                fs.Write(binImg, 0, binImg.Length)
+                fs.Close()
             End Using
 
         Catch ex As Exception
