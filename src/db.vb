@@ -49,7 +49,7 @@ Public Class DB
         comm.Connection = conn
 
         Dim returnvalue As Integer = 0
-        Dim ret_kontakt As Integer = 0
+        Dim ret_dokumentinfonr As Integer = 0
 
 
         Try
@@ -57,7 +57,7 @@ Public Class DB
             conn.Open()
             comm.ExecuteNonQuery()
             returnvalue = comm.Parameters("@ReturnCode").Value
-            ret_kontakt = comm.Parameters("@Keyvalue").Value
+            ret_dokumentinfonr = comm.Parameters("@Keyvalue").Value
 
             If returnvalue <> 0 Then
                 MsgBox("Update für '" & Dokumentid & "' wurde nicht durchgeführt, da mehr als ein Datensätz geändert worden wäre.", MsgBoxStyle.Exclamation)
@@ -65,7 +65,7 @@ Public Class DB
             Else
                 For Each row As DataRow In dsDaten.Tables(0).Rows
                     If row("Dokumentid") = Dokumentid Then
-                        row("dokumentinfonr") = ret_kontakt
+                        row("dokumentinfonr") = ret_dokumentinfonr
                     End If
                 Next
 
